@@ -15,6 +15,17 @@ Public Class EDI_Account
 
     Dim dExchrate As Decimal = 1
 
+    Public Function GetEDIContext(ByVal objService As AWSysBase.SysServer, ByVal strMainIDs As String) As String
+        Dim strID As String
+        Dim strResult As String = ""
+
+        G_objService = objService
+        For Each strID In Split(strMainIDs, ",")
+            strResult = strResult & GetOneAccount(Val(strID))
+        Next
+        Return strResult
+    End Function
+
     Private Function GetOneAccount(ByVal lMainID As Integer) As String
         Dim strTmpStr As String
         Dim strReturn As String
@@ -288,6 +299,17 @@ Public Class EDI_Invoice
     Dim oObject As New AWSvcMain.MTObject
 
     Dim dExchrate As Decimal = 1
+
+    Public Function GetEDIContext(ByVal objService As AWSysBase.SysServer, ByVal strMainIDs As String) As String
+        Dim strID As String
+        Dim strResult As String = ""
+
+        G_objService = objService
+        For Each strID In Split(strMainIDs, ",")
+            strResult = strResult & GetOneInvoice(Val(strID))
+        Next
+        Return strResult
+    End Function
 
     Private Function GetOneInvoice(ByVal lMainID As Integer) As String
         Dim strTmpStr As String
