@@ -103,6 +103,7 @@ Public Class EDI_Account
 
                 objRecordSet.MoveNext()
             Loop
+            objRecordSet.Close()
         End If
 
             Return strResult
@@ -118,20 +119,24 @@ Public Class EDI_Account
 
         mobjRecordSet = G_objService.DB_ExecSelectSQL("Select SvcOrderProfit.* From SvcOrderBill,SvcOrderProfit Where SvcOrderBill.OrderProfitID=SvcOrderProfit.OrderProfitID And SvcOrderBill.OrderBillID=" & oAccount.OrderBillID.ToString, False)
 
-        If mobjRecordSet.EOF = False Then
-            ' Only codes 1 to 4 map to a rate column. Any other code, or no profit row, returns 1
-            ' and leaves amounts unconverted.
-            Select Case oAccount.CurrencyType
-                Case 1 'Usd
-                    Return G_objService.SB_MyVal(mobjRecordSet.Fields("USDExchangeRate").Value)
-                Case 2 'Hkd
-                    Return G_objService.SB_MyVal(mobjRecordSet.Fields("HKDExchangeRate").Value)
-                Case 3 'Eur
-                    Return G_objService.SB_MyVal(mobjRecordSet.Fields("EURExchangeRate").Value)
-                Case 4 'Jpy
-                    Return G_objService.SB_MyVal(mobjRecordSet.Fields("JPYExchangeRate").Value)
-            End Select
-        End If
+        Try
+            If mobjRecordSet.EOF = False Then
+                ' Only codes 1 to 4 map to a rate column. Any other code, or no profit row, returns 1
+                ' and leaves amounts unconverted.
+                Select Case oAccount.CurrencyType
+                    Case 1 'Usd
+                        Return G_objService.SB_MyVal(mobjRecordSet.Fields("USDExchangeRate").Value)
+                    Case 2 'Hkd
+                        Return G_objService.SB_MyVal(mobjRecordSet.Fields("HKDExchangeRate").Value)
+                    Case 3 'Eur
+                        Return G_objService.SB_MyVal(mobjRecordSet.Fields("EURExchangeRate").Value)
+                    Case 4 'Jpy
+                        Return G_objService.SB_MyVal(mobjRecordSet.Fields("JPYExchangeRate").Value)
+                End Select
+            End If
+        Finally
+            mobjRecordSet.Close()
+        End Try
 
         Return 1
     End Function
@@ -274,8 +279,8 @@ Public Class SysEDI
         Get
             If strFileName.Length = 0 Then
                 ' The default name is rebuilt from the clock on every read, so two reads can
-                ' differ. hh is the 12-hour clock with no AM/PM marker.
-                Return "EDI_" & Format(Now, "yyyyMMddhhmmss") & ".CSV"
+                ' differ. HH is the 24-hour clock.
+                Return "EDI_" & Format(Now, "yyyyMMddHHmmss") & ".CSV"
             End If
             Return strFileName
         End Get
@@ -374,6 +379,7 @@ Public Class EDI_Invoice
 
                 objRecordSet.MoveNext()
             Loop
+            objRecordSet.Close()
         End If
 
         Return strResult

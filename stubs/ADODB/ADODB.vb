@@ -66,6 +66,11 @@ Public Class Recordset
         lRow = lRow + 1
     End Sub
 
+    ' Lets the rows go; a closed recordset can't be read again.
+    Public Sub Close()
+        objRows = Nothing
+    End Sub
+
     Public ReadOnly Property Fields(ByVal strName As String) As Field
         Get
             Return New Field(objRows(lRow)(Array.FindIndex(strNames, Function(s) String.Equals(s, strName, StringComparison.OrdinalIgnoreCase))))
