@@ -211,24 +211,23 @@ Module modCommon
     End Function
 
     Public Function ClearUnvalidChar(ByVal input As String) As String
-        Dim [cHar]() As Char
+        Dim arrChar() As Char
         Dim strReturnValue As String
         Dim i As Integer
 
-        [cHar] = input.ToCharArray
+        arrChar = input.ToCharArray
         i = 0
-        Do While i < [cHar].Length
-            If [cHar](i) = " "c Then
-            ElseIf [cHar](i) > " "c And [cHar](i) < "0"c Or [cHar](i) > "9"c And [cHar](i) < "A"c Or [cHar](i) > "Z"c And [cHar](i) < "a"c Or [cHar](i) > "z"c And AscW([cHar](i)) < 127 Then
-                [cHar](i) = " "c
-            ElseIf AscW([cHar](i)) > 65280 And AscW([cHar](i)) < 65296 Or AscW([cHar](i)) > 65305 And AscW([cHar](i)) < 65313 Or AscW([cHar](i)) > 65338 And AscW([cHar](i)) < 65345 Or AscW([cHar](i)) > 65370 And AscW([cHar](i)) < 65375 Then
-                [cHar](i) = " "c
+        Do While i < arrChar.Length
+            If arrChar(i) = " "c Then
+            ElseIf arrChar(i) > " "c And arrChar(i) < "0"c Or arrChar(i) > "9"c And arrChar(i) < "A"c Or arrChar(i) > "Z"c And arrChar(i) < "a"c Or arrChar(i) > "z"c And AscW(arrChar(i)) < 127 Then
+                arrChar(i) = " "c
+            ElseIf AscW(arrChar(i)) > 65280 And AscW(arrChar(i)) < 65296 Or AscW(arrChar(i)) > 65305 And AscW(arrChar(i)) < 65313 Or AscW(arrChar(i)) > 65338 And AscW(arrChar(i)) < 65345 Or AscW(arrChar(i)) > 65370 And AscW(arrChar(i)) < 65375 Then
+                arrChar(i) = " "c
             End If
 
-            ' This only adds 1 to i; the Math.Min result is discarded.
-            Math.Min(System.Threading.Interlocked.Increment(i), i - 1)
+            i += 1
         Loop
-        strReturnValue = New String([cHar])
+        strReturnValue = New String(arrChar)
 
         ' Only the CR LF pair is replaced; a lone CR or LF stays.
         strReturnValue = Replace(strReturnValue, vbCrLf, " ")
@@ -251,7 +250,7 @@ Module modCommon
         strReturnValue = Replace(strReturnValue, "  ", " ")
         strReturnValue = Replace(strReturnValue, "  ", " ")
 
-        Return New String(strReturnValue)
+        Return strReturnValue
     End Function
 End Module
 
