@@ -106,7 +106,7 @@ Public Class EDI_Account
             objRecordSet.Close()
         End If
 
-            Return strResult
+        Return strResult
     End Function
 
     Private Function GetExchRate() As Decimal
@@ -257,13 +257,13 @@ End Module
 Public Class SysEDI
     Private strErrorMsg As String = ""
     Private strFileName As String = ""
-    Private G_objservice As AWSysBase.SysServer
+    Private G_objService As AWSysBase.SysServer
 
     Public Function SetService(ByRef objSvc As AWSysBase.SysServer) As Boolean
-        ' The service is kept only if it is connected. Otherwise G_objservice stays as it was and
+        ' The service is kept only if it is connected. Otherwise G_objService stays as it was and
         ' False is returned.
         If objSvc.DB_IsConnect() Then
-            G_objservice = objSvc
+            G_objService = objSvc
             Return True
         End If
         Return False
@@ -288,18 +288,18 @@ Public Class SysEDI
     Public Function GetEDIAccount(ByVal lType As Long, ByVal strMainIDs As String) As String
         Dim objEDIAccount As New EDI_Account
 
-        Return objEDIAccount.GetEDIContext(G_objservice, strMainIDs)
+        Return objEDIAccount.GetEDIContext(G_objService, strMainIDs)
     End Function
 
     Public Function GetEDIInvoice(ByVal lType As Long, ByVal strMainIDs As String) As String
         Dim objEDIInvoice As New EDI_Invoice
 
-        Return objEDIInvoice.GetEDIContext(G_objservice, strMainIDs)
+        Return objEDIInvoice.GetEDIContext(G_objService, strMainIDs)
     End Function
 End Class
 Public Class EDI_Invoice
     Dim G_objService As AWSysBase.SysServer
-    Dim oAccount As New AWSvcMain.SvcInvoice
+    Dim oInvoice As New AWSvcMain.SvcInvoice
     Dim oObject As New AWSvcMain.MTObject
 
     Dim dExchrate As Decimal = 1
@@ -324,37 +324,37 @@ Public Class EDI_Invoice
         strResult = ""
         strTmpStr = ""
         strReturn = ""
-        If oAccount.LoadFromDB(lMainID) Then
-            oObject.LoadFromDB(oAccount.AccountObjectNo)
+        If oInvoice.LoadFromDB(lMainID) Then
+            oObject.LoadFromDB(oInvoice.AccountObjectNo)
 
             ' This GetExchRate always returns 1, so invoice fees are written in their own
             ' currency.
             dExchrate = GetExchRate()
 
             strReturn = "增票,"
-            strReturn = strReturn & oAccount.AccountCode & ","
-            strReturn = strReturn & Format(oAccount.ShippingDate, "yyyy-MM-dd") & ","
+            strReturn = strReturn & oInvoice.AccountCode & ","
+            strReturn = strReturn & Format(oInvoice.ShippingDate, "yyyy-MM-dd") & ","
             strReturn = strReturn & "" & ","
 
             strReturn = strReturn & oObject.ObjectNameC & ","  '客户名称
             strReturn = strReturn & oObject.TaxCode & ","  '纳税人识别码
             strReturn = strReturn & oObject.EMail3 & ","  '地址，电话
-            If oAccount.CurrencyType = 0 Then
+            If oInvoice.CurrencyType = 0 Then
                 strReturn = strReturn & oObject.RMBBankName & " " & oObject.RMBBankCode & ","  '开行及帐号
             Else
                 strReturn = strReturn & oObject.USDBankName & " " & oObject.USDBankCode & ","  '开行及帐号
             End If
-            If oAccount.CurrencyType <> 0 Then '增加外币金额
-                strReturn = strReturn & oAccount.TotalFeeAmount.ToString & G_objService.DB_ConstConvert(True, 41, oAccount.CurrencyType) & "\n"
+            If oInvoice.CurrencyType <> 0 Then '增加外币金额
+                strReturn = strReturn & oInvoice.TotalFeeAmount.ToString & G_objService.DB_ConstConvert(True, 41, oInvoice.CurrencyType) & "\n"
             End If
             ' Single spaces separate these notes, where the bill version uses two.
-            strReturn = strReturn & oAccount.AccountCode & " "
-            strReturn = strReturn & oAccount.DRCode & " "
-            strReturn = strReturn & oAccount.BLCode & "\n"
+            strReturn = strReturn & oInvoice.AccountCode & " "
+            strReturn = strReturn & oInvoice.DRCode & " "
+            strReturn = strReturn & oInvoice.BLCode & "\n"
 
-            strReturn = strReturn & IIf(oAccount.VessleName.Length > 0, oAccount.VessleName & " " & oAccount.Voyage, oAccount.Voyage) & " "
+            strReturn = strReturn & IIf(oInvoice.VessleName.Length > 0, oInvoice.VessleName & " " & oInvoice.Voyage, oInvoice.Voyage) & " "
 
-            strReturn = strReturn & Format(oAccount.ShippingDate, "yyyy-MM-dd") & ","
+            strReturn = strReturn & Format(oInvoice.ShippingDate, "yyyy-MM-dd") & ","
             strReturn = strReturn & "" & ","
             strReturn = strReturn & "" & ","
             strReturn = strReturn & "" & ","
